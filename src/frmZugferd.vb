@@ -334,13 +334,13 @@ Public Class frmZugferd
                         If (dr.Table.Columns.Contains("NettoAufschlag")) Then
                             If Double.TryParse(dr("NettoAufschlag").ToString, dNettoAufschlag) = True Then
                                 If dNettoAufschlag > 0 Then
-                                    ' A positive NettoAufschlag is added to the allowances and a
-                                    ' zero or negative one to the charges, by its absolute value.
-                                    ' For example, rows of 5 and -3 give allowances of 5 and
-                                    ' charges of 3.
-                                    Nettopreisabzuege = Nettopreisabzuege + dNettoAufschlag
+                                    ' A positive NettoAufschlag is added to the charges and a
+                                    ' zero or negative one to the allowances, by its absolute value.
+                                    ' For example, rows of 5 and -3 give charges of 5 and
+                                    ' allowances of 3.
+                                    Nettopreisaufschläge = Nettopreisaufschläge + dNettoAufschlag
                                 Else
-                                    Nettopreisaufschläge = Nettopreisaufschläge + Math.Abs(dNettoAufschlag)
+                                    Nettopreisabzuege = Nettopreisabzuege + Math.Abs(dNettoAufschlag)
                                 End If
                             End If
                         End If
@@ -383,9 +383,9 @@ Public Class frmZugferd
 
                 'Steuern betrag wird als Prozentangabe ermittelt und im Feld percentage des trade-tax geschrieben
                 Steuer = 0
-                ' DataSet.ReadXml encodes characters that are not allowed in XML names as _xHHHH_,
-                ' so this column name is the encoded form of a name containing a percent sign.
-                If (row.Table.Columns.Contains("MwSt_x0025_")) Then Double.TryParse(row("MwSt_x0025_").ToString, Steuer)
+                ' The XML file writes the percent sign of this column name as _x0025_ (MwSt_x0025_);
+                ' DataSet.ReadXml decodes it back into the column name MwSt%.
+                If (row.Table.Columns.Contains("MwSt%")) Then Double.TryParse(row("MwSt%").ToString, Steuer)
 
                 'The Settlement Data - the billing of a service
                 oTrade.setSettlement(
