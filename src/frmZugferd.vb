@@ -111,6 +111,8 @@ Public Class frmZugferd
 
             'Erzeuge die Invoice Entity und fülle sie mit den Daten aus dem Dataset ds_Re
             Dim oInvoice = createInvoice(ds_Re, ds_EinfVar, ds_Firma, ds_Kunde)
+            ' createInvoice has already recorded its error; without an invoice no PDF is written.
+            If oInvoice Is Nothing Then Exit Sub
 
             'Führe die Invoice gegen die Prüfregeln für Zugferd und zeige die Fehlermeldungen der unerfüllten Prüfregeln an
             Validate(oInvoice)

@@ -60,6 +60,15 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub UnreadableDateWritesNoPdf()
+        Dim document = WorkFile("Rechnung.xml")
+        File.WriteAllText(document, File.ReadAllText(document).Replace("<Datum>2026-12-01</Datum>", "<Datum>kein Datum</Datum>"))
+
+        Assert.Null(Export())
+        Assert.Contains("createInvoice", File.ReadAllText(errorLog))
+    End Sub
+
+    <Fact>
     Public Sub MissingInputFileStopsTheExport()
         File.Delete(WorkFile("Firma.xml"))
 
