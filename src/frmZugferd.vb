@@ -462,7 +462,7 @@ Public Class frmZugferd
                             setSettlement(New SpecifiedSettlement().
                                 setMonetarySummation(New SpecifiedMonetarySummation().
                                     setLineTotal(New Amount(((Einzelpreis)).ToString(CultureInfo.CreateSpecificCulture("en-GB")), CurrencyCode.EUR)))).
-                            setDelivery(New SpecifiedDelivery(New Quantity(CInt(iMenge.ToString(CultureInfo.CreateSpecificCulture("en-GB"))), UnitOfMeasurement.UNIT))))
+                            setDelivery(New SpecifiedDelivery(New Quantity(New BigDecimal(iMenge), UnitOfMeasurement.UNIT))))
                     Else
                         'es werden im Modus ohne Preisabgabe auch die Teilpositionen weggelassen, da die MonetarySummation selbst wiederum nur die Hauptpositionen aufbereitet
                     End If

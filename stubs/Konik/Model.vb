@@ -373,10 +373,10 @@ Namespace io.konik.zugferd.unqualified
     End Class
 
     Public Class Quantity
-        Friend ReadOnly value As Integer
+        Friend ReadOnly value As BigDecimal
         Friend ReadOnly unit As UnitOfMeasurement
 
-        Public Sub New(value As Integer, unit As UnitOfMeasurement)
+        Public Sub New(value As BigDecimal, unit As UnitOfMeasurement)
             Me.value = value
             Me.unit = unit
         End Sub

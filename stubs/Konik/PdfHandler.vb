@@ -91,7 +91,7 @@ Namespace io.konik
                               <%= From item In If(trade?.items, New List(Of trade.item.Item))
                                   Select <ram:IncludedSupplyChainTradeLineItem>
                                              <ram:SpecifiedSupplyChainTradeDelivery>
-                                                 <ram:BilledQuantity unitCode=<%= item.delivery?.billedQuantity?.unit.code %>><%= item.delivery?.billedQuantity?.value %></ram:BilledQuantity>
+                                                 <ram:BilledQuantity unitCode=<%= item.delivery?.billedQuantity?.unit.code %>><%= item.delivery?.billedQuantity?.value.value.ToString(CultureInfo.InvariantCulture) %></ram:BilledQuantity>
                                              </ram:SpecifiedSupplyChainTradeDelivery>
                                              <ram:SpecifiedSupplyChainTradeSettlement>
                                                  <ram:SpecifiedTradeSettlementMonetarySummation>

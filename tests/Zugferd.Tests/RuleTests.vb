@@ -25,13 +25,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub ItemWithoutQuantityCountsOnce()
+    Public Sub ItemQuantityIsOneWithoutValueAndKeepsItsFraction()
         Dim document = Sample("Rechnung.xml")
         document.Tables("RechnungPos").Rows(0)("Menge") = DBNull.Value
+        document.Tables("RechnungPos").Rows(0)("VK") = "450"
+        document.Tables("RechnungPos").Rows(1)("Menge") = "2,5"
 
-        Dim item = CreateInvoice(document).trade.items(0)
-        Assert.Equal(1, item.delivery.billedQuantity.value)
-        Assert.Equal("450", item.settlement.monetarySummation.lineTotal.value)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim items = CreateInvoice(document).trade.items
+            Assert.Equal(1D, items(0).delivery.billedQuantity.value.value)
+            Assert.Equal("450", items(0).settlement.monetarySummation.lineTotal.value)
+            Assert.Equal(2.5D, items(1).delivery.billedQuantity.value.value)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
