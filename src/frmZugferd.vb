@@ -254,6 +254,8 @@ Public Class frmZugferd
                 Dim S_Strasse As String = ""
                 Dim S_Ort As String = ""
                 Dim S_SteuerNr As String = ""
+                Dim S_BIC As String = ""
+                Dim S_IBAN As String = ""
 
                 If (ds_Firma.Tables.Contains("Firma")) Then
 
@@ -281,6 +283,9 @@ Public Class frmZugferd
                             S_SteuerNr = dr("SteuerNr").ToString
                         End If
 
+                        If (dr.Table.Columns.Contains("IBAN")) Then S_IBAN = dr("IBAN").ToString
+                        If (dr.Table.Columns.Contains("BIC")) Then S_BIC = dr("BIC").ToString
+
                     Next
 
                 End If
@@ -304,7 +309,7 @@ Public Class frmZugferd
                 'Im Dataset ds_Kunde sind die Steuer-ID und die Bankdaten des Kunden enthalten
                 If (ds_Kunde.Tables.Contains("Kdn")) Then
                     ' As with Firma, the last Kdn row wins. This tax ID becomes the buyer's tax
-                    ' registration, and this IBAN and BIC feed the payment means below.
+                    ' registration; the payment means below take the seller's IBAN and BIC.
                     For Each dr As DataRow In ds_Kunde.Tables("Kdn").Rows
                         If (dr.Table.Columns.Contains("SteuerID")) Then B_SteuerNr = dr("SteuerID").ToString
                         If (dr.Table.Columns.Contains("IBAN")) Then B_IBAN = dr("IBAN").ToString
@@ -398,8 +403,8 @@ Public Class frmZugferd
                         setPercentage(New BigDecimal(Steuer))).
                     setCurrency(CurrencyCode.EUR).
                     addPaymentMeans(New PaymentMeans().
-                        setPayeeAccount(New CreditorFinancialAccount(B_IBAN)).
-                        setPayeeInstitution(New FinancialInstitution(B_BIC))).
+                        setPayeeAccount(New CreditorFinancialAccount(S_IBAN)).
+                        setPayeeInstitution(New FinancialInstitution(S_BIC))).
                     setMonetarySummation(New MonetarySummation().
                         setLineTotal(New Amount(VK_Brutto.ToString(CultureInfo.CreateSpecificCulture("en-GB")), CurrencyCode.EUR)).
                         setChargeTotal(New Amount(Nettopreisaufschläge.ToString(CultureInfo.CreateSpecificCulture("en-GB")), CurrencyCode.EUR)).

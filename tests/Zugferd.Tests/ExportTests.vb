@@ -41,7 +41,7 @@ Public Class ExportTests
 
         Assert.Contains("(ZUGFeRD-invoice.xml)", pdf)
         For Each value In {"<ram:ID>RE-10045</ram:ID>", "<ram:Name>Haustechnik Schmidt GmbH</ram:Name>",
-                           "<ram:Name>Bäckerei Huber GmbH</ram:Name>", ">1249.5</ram:GrandTotalAmount>",
+                           "<ram:Name>Bäckerei Huber GmbH</ram:Name>", ">1249.5</ram:GrandTotalAmount>", "<ram:IBANID>DE89370400440532013000</ram:IBANID>",
                            "<ram:Name>Wartung Heizungsanlage</ram:Name>", "<ram:Name>Dichtungssatz Brenner</ram:Name>",
                            "der Bäckerei Huber GmbH, für unsere Leistungen"}
             Assert.Contains(value, pdf)
