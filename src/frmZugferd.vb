@@ -563,6 +563,8 @@ Public Class frmZugferd
     ''' optional opening of the PDF.
     ''' </summary>
     Private Shared Sub attachInvoiceToPdf(ByVal zfInvoice As Invoice, InputPDF_Path As String, OutputPDF_Path As String)
+        Dim inputPdfStream As java.io.InputStream = Nothing
+        Dim outputPdfStream As java.io.OutputStream = Nothing
 
         Try
 
@@ -570,8 +572,8 @@ Public Class frmZugferd
             Dim pdfHandler As PdfHandler = New PdfHandler()
 
             ' create input and output stream objects
-            Dim inputPdfStream As java.io.InputStream = New FileInputStream(InputPDF_Path)
-            Dim outputPdfStream As java.io.OutputStream = New FileOutputStream(OutputPDF_Path)
+            inputPdfStream = New FileInputStream(InputPDF_Path)
+            outputPdfStream = New FileOutputStream(OutputPDF_Path)
 
             ' attach invoice
             pdfHandler.appendInvoice(zfInvoice, inputPdfStream, outputPdfStream)
@@ -585,6 +587,9 @@ Public Class frmZugferd
         Catch ex As Exception
             WriteErrorLog(ex.Message & " " & ex.StackTrace)
             ErrorText = ErrorText & ex.Message & " " & ex.StackTrace
+        Finally
+            If inputPdfStream IsNot Nothing Then inputPdfStream.close()
+            If outputPdfStream IsNot Nothing Then outputPdfStream.close()
         End Try
 
     End Sub
@@ -699,6 +704,7 @@ Public Class frmZugferd
             ' Index 0 is the program path, so a count of 1 means no parameters were given.
             If Environment.GetCommandLineArgs().Count = 1 Then
                 Me.Close()
+                Return False
             Else
                 Dim i As Integer
                 For Each arg In Environment.GetCommandLineArgs()

@@ -13,10 +13,18 @@ End Namespace
 Namespace java.io
     Public MustInherit Class InputStream
         Friend stream As System.IO.Stream
+
+        Public Sub close()
+            stream.Close()
+        End Sub
     End Class
 
     Public MustInherit Class OutputStream
         Friend stream As System.IO.Stream
+
+        Public Sub close()
+            stream.Close()
+        End Sub
     End Class
 
     Public Class FileInputStream
