@@ -11,7 +11,8 @@ Namespace java.math
 End Namespace
 
 Namespace java.io
-    Public MustInherit Class InputStream
+    ''' <summary>What InputStream and OutputStream share: the wrapped System.IO stream and close().</summary>
+    Public MustInherit Class Closeable
         Friend stream As System.IO.Stream
 
         Public Sub close()
@@ -19,12 +20,12 @@ Namespace java.io
         End Sub
     End Class
 
-    Public MustInherit Class OutputStream
-        Friend stream As System.IO.Stream
+    Public MustInherit Class InputStream
+        Inherits Closeable
+    End Class
 
-        Public Sub close()
-            stream.Close()
-        End Sub
+    Public MustInherit Class OutputStream
+        Inherits Closeable
     End Class
 
     Public Class FileInputStream

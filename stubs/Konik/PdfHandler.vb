@@ -13,19 +13,14 @@ Imports PdfSharp.Pdf.IO
 Namespace io.konik
     Public Class PdfHandler
 
-        ''' <summary>Reads the PDF from input, attaches the invoice and writes the result to output; closes both.</summary>
+        ''' <summary>Reads the PDF from input, attaches the invoice and writes the result to output; the caller closes both.</summary>
         Public Sub appendInvoice(invoice As Invoice, input As java.io.InputStream, output As java.io.OutputStream)
-            Try
-                Using pdf As PdfDocument = PdfReader.Open(input.stream, PdfDocumentOpenMode.Modify), xml As New System.IO.MemoryStream
-                    ToXml(invoice).Save(xml)
-                    xml.Position = 0
-                    pdf.AddEmbeddedFile("ZUGFeRD-invoice.xml", xml)
-                    pdf.Save(output.stream)
-                End Using
-            Finally
-                input.stream.Close()
-                output.stream.Close()
-            End Try
+            Using pdf As PdfDocument = PdfReader.Open(input.stream, PdfDocumentOpenMode.Modify), xml As New System.IO.MemoryStream
+                ToXml(invoice).Save(xml)
+                xml.Position = 0
+                pdf.AddEmbeddedFile("ZUGFeRD-invoice.xml", xml)
+                pdf.Save(output.stream)
+            End Using
         End Sub
 
         ''' <summary>The invoice as ZUGFeRD 1.0 XML; a value that was not set leaves its element out.</summary>

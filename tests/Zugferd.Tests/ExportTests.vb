@@ -19,6 +19,11 @@ Public Class ExportTests
         Return Path.Combine(work, name)
     End Function
 
+    Private Sub EditDocument(oldText As String, newText As String)
+        Dim document = WorkFile("Rechnung.xml")
+        File.WriteAllText(document, File.ReadAllText(document).Replace(oldText, newText))
+    End Sub
+
     ''' <summary>Runs one export and returns the output PDF as text, or Nothing when none was written.</summary>
     Private Function Export() As String
         Dim output = WorkFile("Rechnung-zugferd.pdf")
@@ -52,8 +57,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub RuleViolationIsReportedAndThePdfStillWritten()
-        Dim document = WorkFile("Rechnung.xml")
-        File.WriteAllText(document, File.ReadAllText(document).Replace("<Nr>RE-10045</Nr>", "<Nr></Nr>"))
+        EditDocument("<Nr>RE-10045</Nr>", "<Nr></Nr>")
 
         Assert.NotNull(Export())
         Assert.Contains("header.invoiceNumber darf nicht leer sein", File.ReadAllText(errorLog))
@@ -61,8 +65,7 @@ Public Class ExportTests
 
     <Fact>
     Public Sub UnreadableDateWritesNoPdf()
-        Dim document = WorkFile("Rechnung.xml")
-        File.WriteAllText(document, File.ReadAllText(document).Replace("<Datum>2026-12-01</Datum>", "<Datum>kein Datum</Datum>"))
+        EditDocument("<Datum>2026-12-01</Datum>", "<Datum>kein Datum</Datum>")
 
         Assert.Null(Export())
         Assert.Contains("createInvoice", File.ReadAllText(errorLog))
