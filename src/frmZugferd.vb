@@ -153,13 +153,11 @@ Public Class frmZugferd
             'fülle die Header Datei der Invoice
             'Die Informationen entstammmen der der jeweiligen Re-XML Datei wie z.B. Rechnung
             For Each row As DataRow In ds_Re.Tables(Belegart).Rows
-                Dim dtExportFormat2 As ZfDate = New ZfDateDay()
                 Dim dt, dtVerbrauch As DateTime
                 Dim culture As CultureInfo = CultureInfo.InvariantCulture
 
 
                 'Belegdatum row("Datum")
-                dt = Nothing
                 ' A missing column gives DateTime.MinValue, which is written as the first day of
                 ' year 1. A value that Convert.ToDateTime cannot parse with the current culture
                 ' throws. That exception ends createInvoice, which then returns Nothing.
@@ -466,7 +464,7 @@ Public Class frmZugferd
                                 setName(sText)).
                             setSettlement(New SpecifiedSettlement().
                                 setMonetarySummation(New SpecifiedMonetarySummation().
-                                    setLineTotal(New Amount(((Einzelpreis)).ToString(CultureInfo.CreateSpecificCulture("en-GB")), CurrencyCode.EUR)))).
+                                    setLineTotal(New Amount(Einzelpreis.ToString(CultureInfo.CreateSpecificCulture("en-GB")), CurrencyCode.EUR)))).
                             setDelivery(New SpecifiedDelivery(New Quantity(New BigDecimal(iMenge), UnitOfMeasurement.UNIT))))
                     Else
                         'es werden im Modus ohne Preisabgabe auch die Teilpositionen weggelassen, da die MonetarySummation selbst wiederum nur die Hauptpositionen aufbereitet
@@ -690,7 +688,6 @@ Public Class frmZugferd
     'Die Funktion Delay wird aufgerufen mit der Zeit (Verzögerung) in Sekunden
     Private Sub Delay(dblSecs As Double)
         Dim Target As Date
-        Dim NowTime As Date = DateAndTime.Now.AddSeconds(1 / 86400)
         Target = DateAndTime.Now.AddSeconds(1 / 86400).AddSeconds(dblSecs)
         ' The wait keeps the form responsive by pumping messages until the target time has passed.
         Do While Date.Compare(Now, Target) <= 0

@@ -394,10 +394,6 @@ Namespace io.konik.zugferd.unqualified
     Public Class ZfDateDay
         Inherits ZfDate
 
-        Public Sub New()
-            MyBase.New(Date.Today.ToString("yyyyMMdd", Globalization.CultureInfo.InvariantCulture))
-        End Sub
-
         Public Sub New(value As String)
             MyBase.New(value)
         End Sub
