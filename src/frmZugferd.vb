@@ -624,7 +624,7 @@ Public Class frmZugferd
     ''' Parameters are read on the UI thread before the worker starts, because Start_Zugferd uses
     ''' only the shared fields they fill.
     ''' </summary>
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmZugferd_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If GetCommandLines() = True Then
             ProgressBar1.Visible = True
             ProgressBar1.Style = ProgressBarStyle.Marquee
